@@ -42,10 +42,12 @@ Public Class frmMain
         For Each _input In inputs
             AddHandler CType(_input, TextBox).TextChanged, AddressOf textBoxChanged
         Next
-        setUserMode(userMode.SLAVE)
-        chkAutoSend.Enabled = False
-        chkMasterSupportsReceive.Enabled = False
-        runReceiver()
+        If Not chkIamMaster.Checked Then
+            setUserMode(userMode.SLAVE)
+            chkAutoSend.Enabled = False
+            chkMasterSupportsReceive.Enabled = False
+            runReceiver()
+        End If
     End Sub
 
     Private Sub chkIamMaster_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkIamMaster.CheckedChanged
@@ -243,6 +245,7 @@ Public Class frmMain
         Try
             Dim bytes As Byte() = New Byte(-1) {}
             ' Connect sets the default target, so Send needs no endpoint.
+            udpClient.EnableBroadcast = True
             udpClient.Connect(Me.inpBroadCastAddress.Text, getPort)
             Dim encrypter As New Encrypter(inpKey.Text)
             ' The receiver undoes these steps in reverse: it decodes the bytes as ASCII, decrypts

@@ -24,6 +24,11 @@ Public Class frmMain
     End Sub
 
     Private Sub restartReceiver()
+        ' Aborting the thread before closing its socket ends the blocked Receive without an
+        ' exception on that thread, which would end the program.
+        ThreadReceive.Abort()
+        receivingUdpClient.Close()
+        runReceiver()
     End Sub
 
     Private Sub receivemessages()
@@ -104,6 +109,7 @@ Public Class frmMain
 
             ' We have to connect the socket first. This does not establish a virtual circuit but
             ' we can now send here without the need to specify a remote host and port
+            udpClient.EnableBroadcast = True
             udpClient.Connect(inpBroadCastAddress.Text, getPort)
 
             Dim result As Int32
@@ -237,7 +243,7 @@ Public Class frmMain
 
         ' Check port
         If (Integer.TryParse(inpPort.Text, port)) Then
-            If (port > 0 And port < 65535) Then
+            If (port > 0 And port <= 65535) Then
                 ErrorProvider1.SetError(inpPort, "")
             Else
                 ErrorProvider1.SetError(inpPort, "Select an UDP port between 1 and 65535. Server and client must share the same ports.")

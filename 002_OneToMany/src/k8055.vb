@@ -534,7 +534,7 @@ Public Class K8055
                 ' Change flags are taken before the cache is overwritten, so each flag compares
                 ' this tick's reading with the previous tick's.
                 digitalChangedFlags(cnt) = (digitalInputChannels(cnt) <> digVal)
-                digitalInputChannels(cnt) = (digVal > 0)
+                digitalInputChannels(cnt) = (digVal <> 0)
             Next
 
             ' Read analog input
