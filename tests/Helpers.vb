@@ -14,20 +14,20 @@ Module Helpers
     End Sub
 
     ''' <summary>001 as it starts: settings from the registry, then the window shown.</summary>
-    Function Start001(ByVal card As Boolean, ByVal port As Integer, Optional ByVal key As String = "Secret12") As K8055BroadCaster.frmMain
+    Function Start001(ByVal card As Boolean, ByVal port As Integer) As K8055BroadCaster.frmMain
         SetCard(card)
         Microsoft.Win32.Registry.SetValue(KEY_001, "inpBroadCastAddress", BROADCAST)
         Microsoft.Win32.Registry.SetValue(KEY_001, "inpPort", port.ToString())
-        Microsoft.Win32.Registry.SetValue(KEY_001, "inpKey", key)
+        Microsoft.Win32.Registry.SetValue(KEY_001, "inpKey", "Secret12")
         Return Show(New K8055BroadCaster.frmMain)
     End Function
 
     ''' <summary>002 as it starts, its port typed in before its Load binds it.</summary>
-    Function Start002(ByVal card As Boolean, ByVal port As Integer, Optional ByVal key As String = "Secret12") As OneToMany.frmMain
+    Function Start002(ByVal card As Boolean, ByVal port As Integer) As OneToMany.frmMain
         SetCard(card)
         Dim form As New OneToMany.frmMain
         form.inpPort.Text = port.ToString()
-        form.inpKey.Text = key
+        form.inpKey.Text = "Secret12"
         form.inpBroadCastAddress.Text = BROADCAST
         Return Show(form)
     End Function

@@ -60,11 +60,14 @@ Public Class OneToManyTests
             Assert.True(Logged(slave.lstLog, "received from " & Environment.MachineName & ":01000000"))
             Assert.Equal(2, CardOf(slave).getAllDigitalInput())
 
+            ' Each message closes the listener; it listens again once the message is handled.
+            Assert.True(WaitFor(Function() PortInUse(47231)))
             sender.inpKey.Text = "Other123"
             sender.cmdSendToSlaves.PerformClick()
             Assert.True(Logged(slave.lstLog, "Received invalid data"))
             Assert.Equal(2, CardOf(slave).getAllDigitalInput())
 
+            Assert.True(WaitFor(Function() PortInUse(47231)))
             SendText(47231, "Secret12", "SEND PC2 00001001")
             Assert.True(Logged(slave.lstLog, "received from PC2:00001001"))
             Assert.Equal(16, CardOf(slave).getAllDigitalInput())
