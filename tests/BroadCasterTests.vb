@@ -152,6 +152,15 @@ Public Class BroadCasterTests
         Finally
             Close(form)
         End Try
+
+        ' A first start, with no settings saved yet, keeps the form's defaults.
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Milabex\K8055 BroadCaster", False)
+        form = Show(New K8055BroadCaster.frmMain)
+        Try
+            Assert.Equal({"192.168.2.255", "1000", "PASSWORD"}, {form.inpBroadCastAddress.Text, form.inpPort.Text, form.inpKey.Text})
+        Finally
+            Close(form)
+        End Try
     End Sub
 
     <Fact>

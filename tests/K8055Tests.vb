@@ -104,12 +104,15 @@ Public Class K8055Tests
         AddHandler polled.readCycleCompleted, Sub() cycles += 1
         Try
             polled.connect(0)
+            ' Before the first tick the inputs are read from the card.
+            polled.setAnalogOutputToValue(1, 30)
+            Assert.Equal(30, polled.ReadAnalogInput(1))
             Assert.True(WaitFor(Function() cycles > 0))
             polled.setDigitalOutput(1)
             polled.setAnalogOutputToValue(2, 50)
             Dim seen = cycles
             Assert.True(WaitFor(Function() cycles > seen + 3))
-            Assert.Equal({"D1=True", "A2=50"}, changes)
+            Assert.Equal({"A1=30", "D1=True", "A2=50"}, changes)
             Assert.True(polled.getDigitalInput(1))
             Assert.Equal(1, polled.getAllDigitalInput())
 

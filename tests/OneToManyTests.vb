@@ -72,6 +72,21 @@ Public Class OneToManyTests
             Assert.True(Logged(slave.lstLog, "received from PC2:00001001"))
             Assert.Equal(16, CardOf(slave).getAllDigitalInput())
             Assert.True(CardOf(slave).getDigitalOutput(8))
+
+            ' A port typed after the listener was armed: not a number falls back to port 1000; out
+            ' of range is reported, and the button listens again once the port is right.
+            Assert.True(WaitFor(Function() PortInUse(47231)))
+            slave.inpPort.Text = ""
+            SendText(47231, "Secret12", "SEND PC2 00000000")
+            Assert.True(WaitFor(Function() PortInUse(1000)))
+            slave.inpPort.Text = "70000"
+            SendText(1000, "Secret12", "SEND PC2 00000001")
+            Assert.True(Logged(slave.lstLog, "received from PC2:00000001"))
+            Assert.True(WaitFor(Function() Boxes.Count = 1))
+            slave.inpPort.Text = "47232"
+            slave.Button1.PerformClick()
+            SendText(47232, "Secret12", "SEND PC2 00000010")
+            Assert.True(Logged(slave.lstLog, "received from PC2:00000010"))
         Finally
             Close(sender, slave)
         End Try

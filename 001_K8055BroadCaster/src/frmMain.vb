@@ -149,6 +149,7 @@ Public Class frmMain
                     receivingUdpClient = New UdpClient(getPort)
                 Catch ex As Exception
                     MsgBox("Server cannot start: " & ex.Message, MsgBoxStyle.Critical)
+                    _receiverEnabled = False
                     Exit Sub
                 End Try
                 ThreadReceive = New Thread(AddressOf receiveMessages)
@@ -222,11 +223,11 @@ Public Class frmMain
 
     Private Function getPort() As Integer
         Dim x As Integer = 1000
-        ' If the text is not an integer, TryParse overwrites x and the function returns 0.
+        ' If the text is not an integer, the form's default port 1000 is used.
         If Integer.TryParse(inpPort.Text, x) Then
             getPort = x
         Else
-            'error
+            getPort = 1000
         End If
     End Function
     ''' <summary>
@@ -340,7 +341,8 @@ Public Class frmMain
 
     Private Sub readFromRegistry()
         For Each _input In inputs
-            CType(_input, TextBox).Text = My.Computer.Registry.GetValue(BASE_REGISTRY_KEY, CType(_input, TextBox).Name, "")
+            ' Without a saved value (first start) the text box keeps the form's default.
+            CType(_input, TextBox).Text = If(My.Computer.Registry.GetValue(BASE_REGISTRY_KEY, CType(_input, TextBox).Name, Nothing), CType(_input, TextBox).Text)
         Next
     End Sub
 End Class

@@ -13,11 +13,16 @@ Public Class frmMain
     Private Delegate Sub processMessageDelegate(ByVal txt As String)
 
     ''' <summary>
-    ''' Binds a fresh listener on the port in inpPort for one datagram; receivemessages calls this
-    ''' again after each message, so the port is read anew each time.
+    ''' Binds a fresh listener on the port in inpPort for one datagram; receivemessages has the UI
+    ''' thread call this again after each message, so the port is read anew each time.
     ''' </summary>
     Private Sub runReceiver()
-        receivingUdpClient = New System.Net.Sockets.UdpClient(getPort)
+        Try
+            receivingUdpClient = New System.Net.Sockets.UdpClient(getPort)
+        Catch ex As Exception
+            MsgBox("Server cannot start: " & ex.Message, MsgBoxStyle.Critical)
+            Exit Sub
+        End Try
         ThreadReceive = New Thread(AddressOf receivemessages)
         ThreadReceive.IsBackground = True
         ThreadReceive.Start()
@@ -43,7 +48,7 @@ Public Class frmMain
         ' Invoke runs receivedMessage on the UI thread, which addLog and the card calls need, and
         ' waits for it before listening again.
         Me.Invoke(New processMessageDelegate(AddressOf receivedMessage), text)
-        runReceiver()
+        Me.Invoke(New MethodInvoker(AddressOf runReceiver))
     End Sub
 
     Private Sub receivedMessage(ByVal txt As String)
@@ -96,10 +101,11 @@ Public Class frmMain
 
     Private Function getPort() As Integer
         Dim test As Integer = 1000
-        ' When the text does not parse, no value is returned and the function yields 0.
+        ' When the text does not parse, the form's default port 1000 is used.
         If Integer.TryParse(inpPort.Text, test) Then
             Return test
         Else
+            Return 1000
         End If
     End Function
 

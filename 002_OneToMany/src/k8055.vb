@@ -287,6 +287,7 @@ Public Class K8055
             Select Case result
                 Case 0, 1, 2, 3
                     _connected = True
+                    readTimer.Start()
                     instanceCount += 1
                     Return True
 
@@ -312,6 +313,7 @@ Public Class K8055
         If _connected Then instanceCount -= 1
         CloseDevice()
         Me._connected = False
+        readTimer.Stop()
     End Sub
 
     'connectionState
@@ -412,7 +414,7 @@ Public Class K8055
 
     '  analog input
     Function ReadAnalogInput(ByVal channel As Integer)
-        If _timerEnabled And _cacheEnabled Then
+        If _timerEnabled And _cacheEnabled And Not _initState Then
             Return analogInputChannels(channel)
         Else
             Return ReadAnalogChannel(channel)
@@ -504,8 +506,8 @@ Public Class K8055
         ' Instantiate a new timer object and set initial intervals and start
         ' state
         Me.readTimer = New System.Windows.Forms.Timer()
-        ' The timer always runs, whatever _timerEnabled says. Each tick does nothing until polling
-        ' is enabled and a card is connected.
+        ' The timer runs until disconnect, whatever _timerEnabled says; connect starts it again.
+        ' Each tick does nothing until polling is enabled and a card is connected.
         readTimer.Enabled = True
         readTimer.Interval = _timerInterval
 
