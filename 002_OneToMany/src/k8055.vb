@@ -21,13 +21,13 @@ Public Class K8055
     Event readCycleCompleted()
 
    ' Internal variables for storing updated IO information
-   Dim digitalOutputChannels(8) As Boolean
+   Dim digitalOutputChannels(MAX_DIGITAL_OUTPUTS) As Boolean
    ''' <summary>
    ''' Arrays are sized with upper bounds, so index 0 is unused and channels are numbered from 1.
    ''' </summary>
-   Dim digitalInputChannels(5) As Boolean
-   Dim analogOutputChannels(2) As Integer
-   Dim analogInputChannels(2) As Integer
+   Dim digitalInputChannels(MAX_DIGITAL_INPUTS) As Boolean
+   Dim analogOutputChannels(MAX_ANALOG_OUTPUTS) As Integer
+   Dim analogInputChannels(MAX_ANALOG_INPUTS) As Integer
 
     ' A timer object and varibales to control it
     Private WithEvents readTimer As New System.Windows.Forms.Timer
@@ -524,10 +524,10 @@ Public Class K8055
             ' then they read the card directly.
             _initState = False
             Dim tmpDigitalInput As Integer = ReadAllDigital()
-            Dim digitalChangedFlags(5) As Integer
+            Dim digitalChangedFlags(MAX_DIGITAL_INPUTS) As Integer
 
             Dim cnt As Integer
-            For cnt = 1 To 5
+            For cnt = 1 To MAX_DIGITAL_INPUTS
                 Dim digVal As Integer
                 ' In VB a true comparison gives -1, so digVal is -1 when the bit for channel cnt
                 ' is set and 0 otherwise.
@@ -540,10 +540,9 @@ Public Class K8055
             Next
 
             ' Read analog input
-            Dim analogChangedFlags(2) As Integer
+            Dim analogChangedFlags(MAX_ANALOG_INPUTS) As Integer
             Dim tmp As Integer
-            cnt = 1
-            For cnt = 1 To 2
+            For cnt = 1 To MAX_ANALOG_INPUTS
 
                 tmp = ReadAnalogChannel(cnt)
                 analogChangedFlags(cnt) = (tmp <> analogInputChannels(cnt))
@@ -551,10 +550,9 @@ Public Class K8055
 
             Next
             ' Raise the digital input events
-            cnt = 1
             ' Events are raised only after all inputs are read, so a handler sees a fully
             ' refreshed cache for this tick.
-            For cnt = 1 To 5
+            For cnt = 1 To MAX_DIGITAL_INPUTS
 
                 If digitalChangedFlags(cnt) = True Then
                     ' Fire Event
@@ -565,8 +563,7 @@ Public Class K8055
             Next
 
             ' Raise analog input events
-            cnt = 1
-            For cnt = 1 To 2
+            For cnt = 1 To MAX_ANALOG_INPUTS
 
                 If analogChangedFlags(cnt) = True Then
                     ' Fire Event
