@@ -37,10 +37,10 @@ Public Class frmMain
         ' write straight back to the registry.
         readFromRegistry()
         For Each checkbox In checkboxes
-            AddHandler CType(checkbox, CheckBox).CheckStateChanged, AddressOf CheckedChanged
+            AddHandler checkbox.CheckStateChanged, AddressOf CheckedChanged
         Next
         For Each _input In inputs
-            AddHandler CType(_input, TextBox).TextChanged, AddressOf textBoxChanged
+            AddHandler _input.TextChanged, AddressOf textBoxChanged
         Next
         If Not chkIamMaster.Checked Then
             setUserMode(userMode.SLAVE)
@@ -97,12 +97,6 @@ Public Class frmMain
     End Enum
 
     Private Sub setUserMode(ByVal mode As userMode)
-        Select Case mode
-            Case userMode.SLAVE
-                Me.cmdSendToSlaves.Enabled = False
-            Case userMode.MASTER
-                Me.cmdSendToSlaves.Enabled = True
-        End Select
         Me.cmdSendToSlaves.Enabled = (mode = userMode.MASTER)
         ' Unchecking a box raises CheckedChanged. A broadcast follows only if auto-send and master
         ' mode are both on.
@@ -169,7 +163,6 @@ Public Class frmMain
                 ' Receive blocks until a datagram arrives. Closing receivingUdpClient in
                 ' stopReceiver makes it throw, which is how this loop ends.
                 data = receivingUdpClient.Receive(RemoteIpEndPoint)
-                Dim receivedData As New BitArray(data)
                 strData = System.Text.Encoding.ASCII.GetString(data)
                 ' receivedMessage touches controls, so it is marshalled to the UI thread. Invoke
                 ' waits until it has finished.
@@ -222,10 +215,10 @@ Public Class frmMain
     End Sub
 
     Private Function getPort() As Integer
-        Dim x As Integer = 1000
+        Dim port As Integer
         ' If the text is not an integer, the form's default port 1000 is used.
-        If Integer.TryParse(inpPort.Text, x) Then
-            getPort = x
+        If Integer.TryParse(inpPort.Text, port) Then
+            getPort = port
         Else
             getPort = 1000
         End If
@@ -244,15 +237,14 @@ Public Class frmMain
 
     Private Sub sendMessage()
         Try
-            Dim bytes As Byte() = New Byte(-1) {}
             ' Connect sets the default target, so Send needs no endpoint.
             udpClient.EnableBroadcast = True
             udpClient.Connect(Me.inpBroadCastAddress.Text, getPort)
             Dim encrypter As New Encrypter(inpKey.Text)
             ' The receiver undoes these steps in reverse: it decodes the bytes as ASCII, decrypts
             ' them with its own key, then splits on spaces.
-            bytes = Encoding.ASCII.GetBytes(encrypter.enCrypt("SEND " & My.Computer.Name & " " & cChannelsToString()))
-            Dim send_buffer_size As Integer = udpClient.Send(bytes, bytes.Length)
+            Dim bytes As Byte() = Encoding.ASCII.GetBytes(encrypter.enCrypt("SEND " & My.Computer.Name & " " & cChannelsToString()))
+            udpClient.Send(bytes, bytes.Length)
         Catch ex As Exception
             MsgBox("error")
         End Try
@@ -263,9 +255,7 @@ Public Class frmMain
         Dim Fieldsareok As Boolean = True
 
         'reset all errors
-        Dim RE As New System.Text.RegularExpressions.Regex("")
-
-        RE = New System.Text.RegularExpressions.Regex("^\b(?:(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.){3}(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b$")
+        Dim RE As New System.Text.RegularExpressions.Regex("^\b(?:(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.){3}(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b$")
 
         If Not RE.IsMatch(Me.inpBroadCastAddress.Text) Then
             ErrorProvider1.SetError(Me.inpBroadCastAddress, "The broadcast is not valid. Select a valid one. For Example: 255.255.255.0")
@@ -335,14 +325,14 @@ Public Class frmMain
     Private Sub saveSettingsToRegistry()
         For Each _input In inputs
             ' Each text box's Name is used as the registry value name, for example "inpPort".
-            My.Computer.Registry.SetValue(BASE_REGISTRY_KEY, CType(_input, TextBox).Name, CType(_input, TextBox).Text)
+            My.Computer.Registry.SetValue(BASE_REGISTRY_KEY, _input.Name, _input.Text)
         Next
     End Sub
 
     Private Sub readFromRegistry()
         For Each _input In inputs
             ' Without a saved value (first start) the text box keeps the form's default.
-            CType(_input, TextBox).Text = If(My.Computer.Registry.GetValue(BASE_REGISTRY_KEY, CType(_input, TextBox).Name, Nothing), CType(_input, TextBox).Text)
+            _input.Text = If(My.Computer.Registry.GetValue(BASE_REGISTRY_KEY, _input.Name, Nothing), _input.Text)
         Next
     End Sub
 End Class
