@@ -40,7 +40,6 @@ Public Class frmMain
         Dim data As Byte()
         ' Blocks this background thread until one datagram arrives.
         data = receivingUdpClient.Receive(RemoteIpEndPoint)
-        Dim x As New BitArray(data)
         Dim text = Encoding.ASCII.GetString(data)
         ' The socket is closed before runReceiver binds a new one to the same port, so the two
         ' never hold the port together.
@@ -56,10 +55,9 @@ Public Class frmMain
         ' eight-character key. A wrong key makes the text fail the checks below.
         Dim enc As New Encrypter(inpKey.Text)
         txt = enc.deCrypt(txt)
-        Dim items() As String = {}
         ' The expected text is "SEND <name> <bits>", for example "SEND PC1 10000001". A name with
         ' a space gives more than three parts and the message is rejected.
-        items = txt.Split(" ")
+        Dim items() As String = txt.Split(" ")
         If (UBound(items) = 2) Then
             If items(0) = "SEND" Then
                 Dim compliant As Regex = New Regex("^[0-1]{8}$")
@@ -100,10 +98,10 @@ Public Class frmMain
     End Sub
 
     Private Function getPort() As Integer
-        Dim test As Integer = 1000
+        Dim port As Integer
         ' When the text does not parse, the form's default port 1000 is used.
-        If Integer.TryParse(inpPort.Text, test) Then
-            Return test
+        If Integer.TryParse(inpPort.Text, port) Then
+            Return port
         Else
             Return 1000
         End If
@@ -111,19 +109,16 @@ Public Class frmMain
 
     Private Sub sendMessage()
         Try
-            Dim senddata As Byte() = {}
-
             ' We have to connect the socket first. This does not establish a virtual circuit but
             ' we can now send here without the need to specify a remote host and port
             udpClient.EnableBroadcast = True
             udpClient.Connect(inpBroadCastAddress.Text, getPort)
 
-            Dim result As Int32
             Dim enc As New Encrypter(inpKey.Text)
 
             ' Send 
-            senddata = Encoding.ASCII.GetBytes(enc.enCrypt("SEND " & My.Computer.Name & " " & cChannelsToString()))
-            result = udpClient.Send(senddata, senddata.Length)
+            Dim senddata As Byte() = Encoding.ASCII.GetBytes(enc.enCrypt("SEND " & My.Computer.Name & " " & cChannelsToString()))
+            udpClient.Send(senddata, senddata.Length)
             Debug.Print("sent data")
 
         Catch ex As Exception
@@ -149,13 +144,6 @@ Public Class frmMain
     End Enum
 
     Private Sub setUserMode(ByVal mode As userMode)
-        Select Case mode
-            Case userMode.MASTER
-                cmdSendToSlaves.Enabled = True
-            Case userMode.SLAVE
-                cmdSendToSlaves.Enabled = False
-        End Select
-
         cmdSendToSlaves.Enabled = mode = userMode.MASTER
 
         For Each c In checkboxes
@@ -216,17 +204,9 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Function getCheckers() As String
-        Dim line As String = ""
-        For Each c In checkboxes
-            line &= IIf(c.Checked, "1", "0")
-        Next
-        Return line
-    End Function
-
     Private Sub cmdSendToSlaves_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSendToSlaves.Click
         If fieldsAreValid() Then
-            addLog("broadcasting ..." & getCheckers)
+            addLog("broadcasting ..." & cChannelsToString())
             sendMessage()
         Else
             MsgBox("One or more input fields contain an error. Correct this first!", MsgBoxStyle.Exclamation, "Data Error")
@@ -236,10 +216,9 @@ Public Class frmMain
     Private Function fieldsAreValid() As Boolean
         Dim ok As Boolean = True
         Dim port As Integer
-        Dim compliant As New Regex("")
 
         ' Check broadcast address
-        compliant = New Regex("\b(?:(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.){3}(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b")
+        Dim compliant As New Regex("\b(?:(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.){3}(?:25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b")
         If (Not compliant.IsMatch(inpBroadCastAddress.Text)) Then
             ErrorProvider1.SetError(inpBroadCastAddress, "The broadcast is not valid. Select a valid one. For Example: 255.255.255.0")
             ok = False
